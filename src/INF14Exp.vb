@@ -305,7 +305,7 @@ IHND:
 
         SAFFieldXmlTag = me_SAFObject.SAFType
 
-        ParamsValue(me_Properties, {"FileMask"}) = SStr(msg_FileMask, SAFFieldExportToXml, SAFFieldExportToXml)
+        ParamsValue(me_Properties, {"FileMask"}) = SStr(strIFileMask, SAFFieldExportToXml, SAFFieldExportToXml)
         ISAFImportExportNET_SetOptions = True
         me_SAFObject = Nothing
 
@@ -316,9 +316,10 @@ ISOHND:
     ''' Default plugin properties, set before the host calls SetOptions or ExportData.
     ''' </summary>
     Sub New()
+        LoadSAFStrings()
         'Initialise properties
         me_Properties = CreateParams()
-        ParamsValue(me_Properties, {"FileMask"}) = SStr(msg_FileMask, "", "")
+        ParamsValue(me_Properties, {"FileMask"}) = SStr(strIFileMask, "", "")
         ParamsValue(me_Properties, {"Mode"}) = "Normal" ' Mode property
         ParamsValue(me_Properties, {"ErrResponse"}) = "Ask" ' ErrResponse property
     End Sub
