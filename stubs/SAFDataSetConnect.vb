@@ -18,7 +18,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
         Public Sub New(ByVal FileName As String, ByVal UserID As Integer)
             Me.New(New DataSet, UserID)
-            data.ReadXml(FileName)
+            data.ReadXml(FileName, XmlReadMode.InferTypedSchema)
         End Sub
 
         Public ReadOnly Property UserID As Integer Implements ISAFConnect.UserID
