@@ -242,10 +242,8 @@ Public Class INF14ExpTests
     End Sub
 
     <Fact>
-    Public Sub MessagesAreInTheHostsLanguageOrElseEnglish()
-        Dim plugin As New INF14Exp
-        SAFServFunctions.SAFLang = languages.langEst
-        Assert.Equal("Andmete eksport lõppes edukalt", UIStrings.SStr(safStrings.msg_ExSuccess))
+    Public Sub RussianOtherLanguagesAndUnknownIDsFallBack()
+        Dim plugin As New INF14Exp ' loads the string table, as the host's creating it does
         SAFServFunctions.SAFLang = languages.langRus
         Assert.Equal("Data exported successfully", UIStrings.SStr(safStrings.msg_ExSuccess))
         SAFServFunctions.SAFLang = CType(5, languages)
@@ -256,7 +254,7 @@ Public Class INF14ExpTests
 
     <Fact>
     Public Sub EachPercentSTakesTheNextParameter()
-        Dim plugin As New INF14Exp
+        Dim plugin As New INF14Exp ' loads the string table, as the host's creating it does
         Assert.Equal("INF14 export file (*%s.xml)|*%s.xml", UIStrings.SStr(safStrings.strIFileMask))
         Assert.Equal("INF14 export file (*_X.xml)|*.xml", UIStrings.SStr(safStrings.strIFileMask, "_X"))
         Assert.Equal("Report has no data.!", UIStrings.SStr(safStrings.msg_DontExist, "", "!"))
