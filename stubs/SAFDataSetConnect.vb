@@ -1,6 +1,7 @@
 ' Stands in for the host application's data: a connection over a DataSet, read from an XML file in
-' which each element name is a table. Linked field names such as WRPerson.EREmployee.IdentityCode are
-' plain column names here: the host resolves those links, this stand-in keeps the values as stored.
+' which each element name is a table and column types are inferred from the values. Linked field
+' names such as WRPerson.EREmployee.IdentityCode are plain column names here: the host resolves those
+' links, this stand-in keeps the values as stored.
 ' The user's options are rows (UserID, Section, Key, Value) of the table SAFOptions.
 Imports System.Text.RegularExpressions
 
