@@ -61,7 +61,7 @@ Public Class INF14ExpTests
     ''' <summary>Adds rows to a table, its columns typed by the first row's values.</summary>
     Private Sub Rows(ByVal name As String, ByVal columns As String, ByVal ParamArray values() As Object)
         Dim names() As String = columns.Split(","c)
-        Dim table As DataTable = If(data.Tables(name), data.Tables.Add(name))
+        Dim table As DataTable = data.Tables.Add(name)
         For i As Integer = 0 To names.Length - 1
             table.Columns.Add(names(i), values(i).GetType())
         Next
@@ -176,12 +176,12 @@ Public Class INF14ExpTests
     End Sub
 
     <Theory>
-    <InlineData(12.5, 0, "<c22010_nimi>Jaan Tamm</c22010_nimi>" & vbCrLf & "</inf14_auto>")>
-    <InlineData(0, 3, "<c22010_nimi>Jaan Tamm</c22010_nimi>" & vbCrLf & "</inf14_auto>")>
-    Public Sub TheCarAmountIsWrittenOnlyWhenAmountAndMonthsQualify(ByVal amount As Double, ByVal months As Integer, ByVal expected As String)
+    <InlineData(12.5, 0)>
+    <InlineData(0, 3)>
+    Public Sub TheCarAmountIsWrittenOnlyWhenAmountAndMonthsQualify(ByVal amount As Double, ByVal months As Integer)
         data.Tables("WPINF14Row").Rows(0)("AmountA") = amount
         data.Tables("WPINF14Row").Rows(0)("MonthCountA") = months
-        Assert.Contains(expected.Replace(vbCrLf, vbNewLine), Export())
+        Assert.Contains("<c22010_nimi>Jaan Tamm</c22010_nimi>" & vbNewLine & "</inf14_auto>", Export())
     End Sub
 
     <Fact>
