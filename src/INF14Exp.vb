@@ -364,7 +364,7 @@ ISOHND:
     Private Function ASCII2UTF8(ByVal tStr As String) As String
         On Error Resume Next
 
-        ASCII2UTF8 = tStr
+        ASCII2UTF8 = Replace(Replace(Replace(tStr, "&", "&amp;"), "<", "&lt;"), ">", "&gt;")
     End Function
 
     ''' <summary>

@@ -46,7 +46,7 @@ Public Class INF14ExpTests
              1, "38001010014", "Jaan", "Tamm", 245.5, 3, "123ABC",
              2, "48502020025", "Mari", "Kask", 100.0, 2, "456DEF")
         Rows("WPInf14Education", "IDWPINF14,WRPerson.EREmployee.IdentityCode,WRPerson.EREmployee.FirstName,WRPerson.EREmployee.Surname,Amount,GRCompany.Regno,GRCompany.Name,Description",
-             1, "48502020025", "Mari", "Kask", 80.25, "70001234", "Kool", "Kursus",
+             1, "48502020025", "Mari", "Kask", 80.25, "70001234", "Kool & <Co>", "Kursus",
              2, "38001010014", "Jaan", "Tamm", 10.0, "70001234", "Kool", "Muu")
         Rows("WPInf14Loan", "IDWPINF14,c22300_laenu_saaja_regKood,c22310_laenu_saaja_nimi,c22320_laenu_liik,c22330_laenu_summa,c22340_tagastatud_summa,c22350_intress",
              1, "38001010014", "Jaan Tamm", 1, 2.5, 3.5, 75.6,
@@ -131,7 +131,7 @@ Public Class INF14ExpTests
 <c22110_nimi>Mari Kask</c22110_nimi>
 <c22120_summa>80.25</c22120_summa>
 <c22130_kooli_kood>70001234</c22130_kooli_kood>
-<c22140_kooli_nimi>Kool</c22140_kooli_nimi>
+<c22140_kooli_nimi>Kool &amp; &lt;Co&gt;</c22140_kooli_nimi>
 <c22150_koolitus>Kursus</c22150_koolitus></inf14_koolitus>
 </inf14_koolitus_list>
 <inf14_laen_list>
