@@ -182,6 +182,7 @@ Public Class INF14Exp
                 WRListRowCount = WRListRowCount + 1
                 If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.Status, SStr(msg_Export) & Vb6Format(WRListStep * (WRListRowCount - 1), "###") & " %", Nothing) Then GoTo IEHND
                 .NextRec
+                On Error GoTo IHND
             Loop
         End With
 
@@ -209,6 +210,7 @@ Public Class INF14Exp
                 WRListRowCount = WRListRowCount + 1
                 If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.Status, SStr(msg_Export) & Vb6Format(WRListStep * (WRListRowCount - 1), "###") & " %", Nothing) Then GoTo IEHND
                 .NextRec
+                On Error GoTo IHND
             Loop
         End With
 
@@ -233,6 +235,7 @@ Public Class INF14Exp
                 WRListRowCount = WRListRowCount + 1
                 If Not mCallback.Notify(123, SAFTypeLibNET.enuSAFNotifies.Status, SStr(msg_Export) & Vb6Format(WRListStep * (WRListRowCount - 1), "###") & " %", Nothing) Then GoTo IEHND
                 .NextRec
+                On Error GoTo IHND
             Loop
         End With
         wrRecXml = wrRecXml & vbNewLine & "</inf14_laen_list>"
@@ -278,6 +281,10 @@ IEHND:
 
         Dim errMessage = ""
 IHND:
+        ' On Error clears Err, so the error is read first. GoTo -1 ends the handler, so that Resume
+        ' Next also covers the log and the message below.
+        If Err.Number <> 0 Then errMessage = SStr(msg_ExError) & vbNewLine & Err.Description
+        On Error GoTo -1
         On Error Resume Next
         If EreWasOpen Then
             output.Close()
@@ -285,11 +292,11 @@ IHND:
         End If
         If errMessage <> "" Then
             output = New System.IO.StreamWriter(FileName & ".err", True)
-            output.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & errMessage & vbNewLine & Err.Description)
+            output.Write(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & errMessage)
             output.Close()
             If Not (mCallback Is Nothing) Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.Message, " ", Nothing)
-                mCallback.MsgBox(124, errMessage & vbNewLine & Err.Description, MsgBoxSTYLE.Exclamation, "", "", 0)
+                mCallback.MsgBox(124, errMessage, MsgBoxSTYLE.Exclamation, "", "", 0)
             End If
         End If
         Err.Clear()

@@ -33,7 +33,7 @@ Public Class INF14ExpTests
     Private ReadOnly data As New DataSet
     Private ReadOnly callback As New RecordingCallback
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-    Private ReadOnly fileName As String = Path.Combine(folder, "inf14.xml")
+    Private fileName As String = Path.Combine(folder, "inf14.xml")
 
     Public Sub New()
         Directory.CreateDirectory(folder)
@@ -195,6 +195,23 @@ Public Class INF14ExpTests
         Finally
             Thread.CurrentThread.CurrentCulture = culture
         End Try
+    End Sub
+
+    <Theory>
+    <InlineData("SAFOptions", "Value", "")>
+    <InlineData("WPInf14Loan", "c22330_laenu_summa", 3000000000.0)>
+    Public Sub AnErrorStopsTheExportWithTheErrorShownAndLogged(ByVal table As String, ByVal column As String, ByVal value As Object)
+        data.Tables(table).Rows(0)(column) = value
+        Assert.Null(Export())
+        Assert.Matches("^Export error - aborted. File can be already opened.\r\n.+$", callback.Prompts.Single())
+        Assert.EndsWith(callback.Prompts.Single(), File.ReadAllText(fileName & ".err"))
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatCannotBeOpenedIsShownAndNotThrown()
+        fileName = Path.Combine(folder, "missing", "inf14.xml")
+        Assert.Null(Export())
+        Assert.StartsWith("Export error - aborted.", callback.Prompts.Single())
     End Sub
 
     <Fact>
