@@ -43,7 +43,6 @@ Public Class INF14Exp
     Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
 
         Dim EreWasOpen As Boolean
-        Dim vbStep As Integer
         Dim aasta, kvartal, regNo As String
         Dim i As Double
         Dim appErr As String = ""
@@ -59,7 +58,6 @@ Public Class INF14Exp
 
         On Error GoTo IHND
 
-        vbStep = 1
         me_FileName = FileName
 
         ' The three row sets are limited to the current declaration by its ID.
