@@ -42,16 +42,16 @@ Public Class INF14Exp
     ''' </summary>
     Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
 
-        Dim EreWasOpen As Boolean
+        Dim OutputWasOpen As Boolean
         Dim aasta, kvartal, regNo As String
-        Dim i As Double
+        Dim amount As Double
         Dim appErr As String = ""
 
         Dim output As System.IO.StreamWriter = Nothing
 
         Dim WRInf14Auto, WRInf14Education, WRInf14Loan, GRCompany As SAFTypeLibNET.ISAFObject
         Dim WRCount, EducationCount, LoanCount, AllCount As Integer
-        Dim WRIncome, workersCount As Integer
+        Dim WRExpenses, workersCount As Integer
         Dim WRListStep As Double
         Dim WRListRowCount As Integer
 
@@ -82,12 +82,12 @@ Public Class INF14Exp
         LoanCount = WRInf14Loan.Count
         AllCount = WRCount + EducationCount + LoanCount
 
-        WRIncome = SAFObject.Field("c22200_kulud_kokku")
+        WRExpenses = SAFObject.Field("c22200_kulud_kokku")
         workersCount = SAFObject.Field("c22210_tootajate_arv")
 
         ' Stops when there are no rows and both totals are zero. AllCount + 1 is never zero, so
         ' the division below is always defined.
-        If AllCount <> 0 Or WRIncome <> 0 Or workersCount <> 0 Then
+        If AllCount <> 0 Or WRExpenses <> 0 Or workersCount <> 0 Then
             ' One step more than the row count, because the header is the first status step. With
             ' 3 rows the step is 25, and the rows report 50, 75 and 100 %.
             WRListStep = 100 / (AllCount + 1)
@@ -151,8 +151,8 @@ Public Class INF14Exp
         wrRecXml = wrRecXml & "<kvartal>" & kvartal & "</kvartal>" & vbNewLine
         ' Both totals are written together, or neither, and only when at least one of them is
         ' positive.
-        If WRIncome > 0 Or workersCount > 0 Then
-            wrRecXml = wrRecXml & "<c22200_kulud_kokku>" & WRIncome & "</c22200_kulud_kokku>" & vbNewLine
+        If WRExpenses > 0 Or workersCount > 0 Then
+            wrRecXml = wrRecXml & "<c22200_kulud_kokku>" & WRExpenses & "</c22200_kulud_kokku>" & vbNewLine
             wrRecXml = wrRecXml & "<c22210_tootajate_arv>" & workersCount & "</c22210_tootajate_arv>" & vbNewLine
         End If
 
@@ -166,11 +166,11 @@ Public Class INF14Exp
                 ' Amount, months and car number are written only when both values qualify.
                 ' Otherwise the element holds just the code and the name.
                 If .Field("AmountA") <> 0 And .Field("MonthCountA") > 0 Then
-                    i = .Field("AmountA")
-                    i = SAFServFunctions.Round(i, 2)
+                    amount = .Field("AmountA")
+                    amount = SAFServFunctions.Round(amount, 2)
                     ' Swaps the decimal separator that formatting 0 with "." gives for a period,
                     ' so a comma locale still writes "12.50" for 12.5.
-                    wrRecXml = wrRecXml & "<c22020_summa>" & Replace(Vb6Format(CStr(i), "0.00"),Vb6Format(0,"."),".") & "</c22020_summa>" & vbNewLine
+                    wrRecXml = wrRecXml & "<c22020_summa>" & Replace(Vb6Format(CStr(amount), "0.00"),Vb6Format(0,"."),".") & "</c22020_summa>" & vbNewLine
                     wrRecXml = wrRecXml & "<c22030_kuud>" & .Field("MonthCountA") & "</c22030_kuud>" & vbNewLine
                     wrRecXml = wrRecXml & "<c22040_regNr>" & ASCII2UTF8(.Field("WRPersonAuto.RegNo")) & "</c22040_regNr>" & vbNewLine
                 End If
@@ -196,9 +196,9 @@ Public Class INF14Exp
                 wrRecXml = wrRecXml & vbNewLine & "<inf14_koolitus>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22100_kood>" & .Field("WRPerson.EREmployee.IdentityCode") & "</c22100_kood>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22110_nimi>" & ASCII2UTF8(.Field("WRPerson.EREmployee.FirstName")) & " " & ASCII2UTF8(.Field("WRPerson.EREmployee.Surname")) & "</c22110_nimi>" & vbNewLine
-                i = .Field("Amount")
+                amount = .Field("Amount")
                 ' This amount is not rounded first; the "0.00" format decides the two decimals.
-                wrRecXml = wrRecXml & "<c22120_summa>" & Replace(Vb6Format(CStr(i), "0.00"),Vb6Format(0,"."),".") & "</c22120_summa>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22120_summa>" & Replace(Vb6Format(CStr(amount), "0.00"),Vb6Format(0,"."),".") & "</c22120_summa>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22130_kooli_kood>" & .Field("GRCompany.Regno") & "</c22130_kooli_kood>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22140_kooli_nimi>" & ASCII2UTF8(.Field("GRCompany.Name")) & "</c22140_kooli_nimi>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22150_koolitus>" & ASCII2UTF8(.Field("Description")) & "</c22150_koolitus>"
@@ -246,7 +246,7 @@ Public Class INF14Exp
             ' Encoding.UTF8 writes a byte order mark.
             output = New System.IO.StreamWriter(me_FileName, False, System.Text.Encoding.UTF8)
             ' This tells both cleanup blocks that the writer must be closed.
-            EreWasOpen = True
+            OutputWasOpen = True
             output.WriteLine(wrRecXml)
             mCallback.MsgBox(1, SStr(msg_ExSuccess), 64, "", "", 0)
         End If
@@ -256,9 +256,9 @@ Public Class INF14Exp
 IEHND:
         On Error Resume Next
         If Not output Is Nothing Then
-            If EreWasOpen = True Then output.Close()
+            If OutputWasOpen = True Then output.Close()
         End If
-        EreWasOpen = False
+        OutputWasOpen = False
         'kirjutamine errorite listi ...
         If Trim(appErr) <> "" Then
             ' The error log uses the file name as passed in, without the added ".xml", and appends
@@ -284,9 +284,9 @@ IHND:
         If Err.Number <> 0 Then errMessage = SStr(msg_ExError) & vbNewLine & Err.Description
         On Error GoTo -1
         On Error Resume Next
-        If EreWasOpen Then
+        If OutputWasOpen Then
             output.Close()
-            EreWasOpen = False
+            OutputWasOpen = False
         End If
         If errMessage <> "" Then
             output = New System.IO.StreamWriter(FileName & ".err", True)
