@@ -162,7 +162,7 @@ Public Class INF14Exp
             Do Until .EOF
                 wrRecXml = wrRecXml & vbNewLine & "<inf14_auto>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22000_kood>" & .Field("WRPerson.EREmployee.IdentityCode") & "</c22000_kood>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22010_nimi>" & ASCII2UTF8(.Field("WRPerson.EREmployee.FirstName")) & " " & ASCII2UTF8(.Field("WRPerson.EREmployee.Surname")) & "</c22010_nimi>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22010_nimi>" & EscapeXml(.Field("WRPerson.EREmployee.FirstName")) & " " & EscapeXml(.Field("WRPerson.EREmployee.Surname")) & "</c22010_nimi>" & vbNewLine
                 ' Amount, months and car number are written only when both values qualify.
                 ' Otherwise the element holds just the code and the name.
                 If .Field("AmountA") <> 0 And .Field("MonthCountA") > 0 Then
@@ -172,7 +172,7 @@ Public Class INF14Exp
                     ' so a comma locale still writes "12.50" for 12.5.
                     wrRecXml = wrRecXml & "<c22020_summa>" & Replace(Vb6Format(CStr(amount), "0.00"),Vb6Format(0,"."),".") & "</c22020_summa>" & vbNewLine
                     wrRecXml = wrRecXml & "<c22030_kuud>" & .Field("MonthCountA") & "</c22030_kuud>" & vbNewLine
-                    wrRecXml = wrRecXml & "<c22040_regNr>" & ASCII2UTF8(.Field("WRPersonAuto.RegNo")) & "</c22040_regNr>" & vbNewLine
+                    wrRecXml = wrRecXml & "<c22040_regNr>" & EscapeXml(.Field("WRPersonAuto.RegNo")) & "</c22040_regNr>" & vbNewLine
                 End If
                 wrRecXml = wrRecXml & "</inf14_auto>"
 
@@ -195,13 +195,13 @@ Public Class INF14Exp
             Do Until .EOF
                 wrRecXml = wrRecXml & vbNewLine & "<inf14_koolitus>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22100_kood>" & .Field("WRPerson.EREmployee.IdentityCode") & "</c22100_kood>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22110_nimi>" & ASCII2UTF8(.Field("WRPerson.EREmployee.FirstName")) & " " & ASCII2UTF8(.Field("WRPerson.EREmployee.Surname")) & "</c22110_nimi>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22110_nimi>" & EscapeXml(.Field("WRPerson.EREmployee.FirstName")) & " " & EscapeXml(.Field("WRPerson.EREmployee.Surname")) & "</c22110_nimi>" & vbNewLine
                 amount = .Field("Amount")
                 ' This amount is not rounded first; the "0.00" format decides the two decimals.
                 wrRecXml = wrRecXml & "<c22120_summa>" & Replace(Vb6Format(CStr(amount), "0.00"),Vb6Format(0,"."),".") & "</c22120_summa>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22130_kooli_kood>" & .Field("GRCompany.Regno") & "</c22130_kooli_kood>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22140_kooli_nimi>" & ASCII2UTF8(.Field("GRCompany.Name")) & "</c22140_kooli_nimi>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22150_koolitus>" & ASCII2UTF8(.Field("Description")) & "</c22150_koolitus>"
+                wrRecXml = wrRecXml & "<c22140_kooli_nimi>" & EscapeXml(.Field("GRCompany.Name")) & "</c22140_kooli_nimi>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22150_koolitus>" & EscapeXml(.Field("Description")) & "</c22150_koolitus>"
                 wrRecXml = wrRecXml & "</inf14_koolitus>"
 
                 On Error Resume Next
@@ -219,8 +219,8 @@ Public Class INF14Exp
             wrRecXml = wrRecXml & vbNewLine & "<inf14_laen_list>"
             Do Until .EOF
                 wrRecXml = wrRecXml & vbNewLine & "<inf14_laen>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22300_laenu_saaja_regKood>" & ASCII2UTF8(.Field("c22300_laenu_saaja_regKood")) & "</c22300_laenu_saaja_regKood>" & vbNewLine
-                wrRecXml = wrRecXml & "<c22310_laenu_saaja_nimi>" & ASCII2UTF8(.Field("c22310_laenu_saaja_nimi")) & "</c22310_laenu_saaja_nimi>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22300_laenu_saaja_regKood>" & EscapeXml(.Field("c22300_laenu_saaja_regKood")) & "</c22300_laenu_saaja_regKood>" & vbNewLine
+                wrRecXml = wrRecXml & "<c22310_laenu_saaja_nimi>" & EscapeXml(.Field("c22310_laenu_saaja_nimi")) & "</c22310_laenu_saaja_nimi>" & vbNewLine
                 wrRecXml = wrRecXml & "<c22320_laenu_liik>" & .Field("c22320_laenu_liik") & "</c22320_laenu_liik>" & vbNewLine
                 ' CInt rounds to whole numbers with banker's rounding (2.5 becomes 2). Amounts
                 ' outside the Integer range raise an error.
@@ -366,10 +366,10 @@ ISOHND:
         End If
     End Sub
 
-    Private Function ASCII2UTF8(ByVal tStr As String) As String
+    Private Function EscapeXml(ByVal tStr As String) As String
         On Error Resume Next
 
-        ASCII2UTF8 = Replace(Replace(Replace(tStr, "&", "&amp;"), "<", "&lt;"), ">", "&gt;")
+        EscapeXml = Replace(Replace(Replace(tStr, "&", "&amp;"), "<", "&lt;"), ">", "&gt;")
     End Function
 
     ''' <summary>
