@@ -248,7 +248,7 @@ Public Class INF14Exp
             ' This tells both cleanup blocks that the writer must be closed.
             OutputWasOpen = True
             output.WriteLine(wrRecXml)
-            mCallback.MsgBox(1, SStr(msg_ExSuccess), 64, "", "", 0)
+            mCallback.MsgBox(1, SStr(msg_ExSuccess), MsgBoxSTYLE.Information, "", "", 0)
         End If
 
 ' This is reached on every validation stop, on cancel and after success. It closes the output only

@@ -11,6 +11,7 @@ Namespace Mellaria.SAF.SAFCompNET
             YesNo = 4
             Question = 32
             Exclamation = 48
+            Information = 64
         End Enum
 
         Public Property Messages As String
