@@ -20,7 +20,7 @@ Public Class INF14Exp
 
     Private mCallback As Mellaria.SAF.SAFTypeLibNET.ISAFCallback
 
-    ' SaFah-properties
+    ' SAF properties
     Private me_Properties As SAFParamsTypeLib.ISAFParams
     Private me_SAFObject As SAFTypeLibNET.ISAFObject
     Private me_Selection
